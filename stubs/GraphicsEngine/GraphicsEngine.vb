@@ -16,9 +16,7 @@ Public MustInherit Class GraphicsFactory
 End Class
 
 Public MustInherit Class GraphicsDevice
-	Protected m_FPS As GraphicsRational
 	Public Sub New(fps As GraphicsRational)
-		m_FPS = fps
 	End Sub
 	Public MustOverride Function CreateContext() As GraphicsContext
 	Public MustOverride Function CreateResource(props As GraphicsResourceProperties) As Object

@@ -22,11 +22,11 @@ Namespace Direct3D11
 	End Enum
 	<Flags> Public Enum CpuAccessFlags
 		None
-		Write = &H10000
+		Write = 1
 	End Enum
 	Public Enum MapMode
-		Read = 1
-		WriteDiscard = 4
+		Read
+		WriteDiscard
 	End Enum
 	Public Enum MapFlags
 		None
@@ -41,41 +41,41 @@ Namespace Direct3D11
 		MinMagMipLinear
 	End Enum
 	Public Enum TextureAddressMode
-		Wrap = 1
+		Wrap
 		Mirror
 		Clamp
 	End Enum
 	Public Enum Comparison
-		Never = 1
-		LessEqual = 4
-		NotEqual = 6
-		Always = 8
+		Never
+		LessEqual
+		NotEqual
+		Always
 	End Enum
 	Public Enum BlendOption
-		Zero = 1
+		Zero
 		One
-		InverseSourceAlpha = 6
+		InverseSourceAlpha
 	End Enum
 	Public Enum BlendOperation
-		Add = 1
+		Add
 	End Enum
 	Public Enum ColorWriteMaskFlags
-		All = 15
+		All
 	End Enum
 	Public Enum CullMode
-		None = 1
-		Back = 3
+		None
+		Back
 	End Enum
 	Public Enum FillMode
-		Solid = 3
+		Solid
 	End Enum
 	Public Enum DepthWriteMask
-		All = 1
+		All
 	End Enum
 	Public Enum StencilOperation
-		Keep = 1
+		Keep
 		Zero
-		IncrementAndClamp = 4
+		IncrementAndClamp
 	End Enum
 	<Flags> Public Enum DepthStencilClearFlags
 		Depth = 1
@@ -85,8 +85,8 @@ Namespace Direct3D11
 		PerVertexData
 	End Enum
 	Public Enum PrimitiveTopology
-		TriangleList = 4
-		TriangleStrip = 5
+		TriangleList
+		TriangleStrip
 	End Enum
 
 	Public Class Device
