@@ -396,7 +396,7 @@ Public Class D3D11Context
 		' All three axes are divided by the visible height, so a 540-high model at zoom 2 on a
 		' 1080 viewport gets scale 1.
 		props.Transform.SetOwnerScale(New GraphicsVector(props.Dimensions.X / panzoom.Y, props.Dimensions.Y / panzoom.Y, props.Dimensions.Z / panzoom.Y))
-		Dim t As D3D11Transform = DirectCast(CType(props.Transform, GraphicsResourceProperties).GetResource(), D3D11Transform)
+		Dim t As D3D11Transform = DirectCast(props.Transform.GetResource(), D3D11Transform)
 
 		If t Is Nothing Then
 			Exit Sub
@@ -607,7 +607,6 @@ Public Class D3D11Context
 
 	Public Overrides Sub BeginCompose(rt As GraphicsEngine.GraphicsRenderTarget)
 		m_Composing = True
-		Dim d As D3D11Device = DirectCast(m_Device, D3D11Device)
 
 		Dim targ As D3D11RenderTarget = DirectCast(rt, D3D11RenderTarget)
 
@@ -615,7 +614,7 @@ Public Class D3D11Context
 		' zoom, background and viewport. EndCompose resolves that target back into the proxy
 		' surface.
 		If targ.Proxy Then
-			m_ProxyRenderTarget = DirectCast(rt, D3D11RenderTarget)
+			m_ProxyRenderTarget = targ
 			rt = targ.MultiSampleRenderTarget
 			rt.SetPanZoom(m_ProxyRenderTarget.PanZoom)
 			rt.BackgroundColor = m_ProxyRenderTarget.BackgroundColor
@@ -644,7 +643,7 @@ Public Class D3D11Context
 		m_TargetViewport = New Viewport(0, 0, vp.Width, vp.Height)
 		m_TargetViewport.MaxZ = 1
 		m_Context.Rasterizer.SetViewports(m_TargetViewport)
-		m_RenderTarget = DirectCast(rt, D3D11RenderTarget)
+		m_RenderTarget = r
 
 	End Sub
 
@@ -725,7 +724,6 @@ Public Class D3D11Context
 		Dim r = m_RenderTarget
 		m_Context.ClearDepthStencilView(r.DepthView, DepthStencilClearFlags.Stencil, 0, 0)
 
-		Dim s As D3D11Surface = DirectCast(r.Surface, D3D11Surface)
 		Dim nots As RenderTargetView = Nothing
 
 		m_Context.OutputMerger.SetTargets(r.DepthView, nots)
