@@ -338,11 +338,11 @@ Public Class D3D11Context
 	End Sub
 
 	Private Sub SetupMatrices()
-		Dim vppro As Single = D3D11Helper.CreateProjectionDegrees(m_MatrixAspectRatio)
-		Dim vpdist As Single = D3D11Helper.CreateProjectionDistance(vppro)
+		Dim degrees As Single = D3D11Helper.CreateProjectionDegrees(m_MatrixAspectRatio)
+		Dim distance As Single = D3D11Helper.CreateProjectionDistance(degrees)
 
-		m_Matrix.Projection = D3D11Helper.CreateProjectionMatrix(m_MatrixAspectRatio, vppro)
-		m_Matrix.View = D3D11Helper.CreateViewMatrix(vpdist)
+		m_Matrix.Projection = D3D11Helper.CreateProjectionMatrix(m_MatrixAspectRatio, degrees)
+		m_Matrix.View = D3D11Helper.CreateViewMatrix(distance)
 		m_Matrix.World = Matrix.Identity
 
 		'the shader expects its matrices transposed
@@ -391,11 +391,11 @@ Public Class D3D11Context
 		Dim pz = m_RenderTarget.PanZoom
 		' pz.X and pz.Y are the pan in pixels and pz.Z is the zoom. For example, a 1920x1080
 		' viewport at zoom 2 shows a 960x540 region.
-		Dim panzoom = New GraphicsVector2(m_TargetViewport.Width / pz.Z, m_TargetViewport.Height / pz.Z)
+		Dim visibleSize = New GraphicsVector2(m_TargetViewport.Width / pz.Z, m_TargetViewport.Height / pz.Z)
 
 		' All three axes are divided by the visible height, so a 540-high model at zoom 2 on a
 		' 1080 viewport gets scale 1.
-		props.Transform.SetOwnerScale(New GraphicsVector(props.Dimensions.X / panzoom.Y, props.Dimensions.Y / panzoom.Y, props.Dimensions.Z / panzoom.Y))
+		props.Transform.SetOwnerScale(New GraphicsVector(props.Dimensions.X / visibleSize.Y, props.Dimensions.Y / visibleSize.Y, props.Dimensions.Z / visibleSize.Y))
 		Dim t As D3D11Transform = DirectCast(props.Transform.GetResource(), D3D11Transform)
 
 		If t Is Nothing Then
@@ -416,21 +416,21 @@ Public Class D3D11Context
 
 		' A value of 1 means straight alpha and 0 means premultiplied; the shader receives these
 		' as settings.Y and settings.Z.
-		Dim targetpremult As Single = 0
-		Dim sourcepremult As Single = 0
+		Dim targetStraight As Single = 0
+		Dim sourceStraight As Single = 0
 
 		If m_RenderTarget.AlphaType = GraphicsAlphaType.Premultiplied Then
-			targetpremult = 0
+			targetStraight = 0
 			m_Context.OutputMerger.BlendState = m_BlendStatePremultiplied
 		Else
-			targetpremult = 1
+			targetStraight = 1
 			m_Context.OutputMerger.BlendState = m_BlendStateStraight
 		End If
 
 		If s.AlphaType = GraphicsAlphaType.Premultiplied Then
-			sourcepremult = 0
+			sourceStraight = 0
 		Else
-			sourcepremult = 1
+			sourceStraight = 1
 		End If
 
 		Dim replacef As Single = 0
@@ -449,11 +449,11 @@ Public Class D3D11Context
 		' Feather is converted from pixels to fractions of the model size, e.g. 10 px on a 200 px
 		' model gives 0.05. Right and bottom feather are capped at the crop edge.
 		If props.Crop IsNot Nothing AndAlso props.Dimensions.X > 0 And props.Dimensions.Y > 0 Then
-			Dim r4 = props.Crop.Range
-			Dim f4 = props.Crop.Feather
+			Dim range = props.Crop.Range
+			Dim feather = props.Crop.Feather
 
-			cropv4 = New Vector4(r4.X0, r4.Y0, r4.X1, r4.Y1)
-			cropfeather = New Vector4(f4.X0 / props.Dimensions.X, f4.Y0 / props.Dimensions.Y, f4.X1 / props.Dimensions.X, f4.Y1 / props.Dimensions.Y)
+			cropv4 = New Vector4(range.X0, range.Y0, range.X1, range.Y1)
+			cropfeather = New Vector4(feather.X0 / props.Dimensions.X, feather.Y0 / props.Dimensions.Y, feather.X1 / props.Dimensions.X, feather.Y1 / props.Dimensions.Y)
 
 			If cropv4.Z - cropfeather.Z < 0 Then
 				cropfeather.Z = cropv4.Z
@@ -469,7 +469,7 @@ Public Class D3D11Context
 		If props.MaskMode = GraphicsMaskMode.Conceal Then
 			opacity = 1
 		End If
-		UpdatePixelBuffer(New Vector4(opacity, targetpremult, sourcepremult, replacef), cropv4, cropfeather)
+		UpdatePixelBuffer(New Vector4(opacity, targetStraight, sourceStraight, replacef), cropv4, cropfeather)
 
 		Dim y = props.Location.Y
 		Dim x = props.Location.X
@@ -487,7 +487,7 @@ Public Class D3D11Context
 
 
 		' Depth is expressed in units of the target height.
-		Dim v3 = props.Location.Z / m_TargetViewport.Height
+		Dim nz = props.Location.Z / m_TargetViewport.Height
 		' The zoom is applied after centring, so it scales distance from the screen centre.
 		nx *= pz.Z
 		ny *= pz.Z
@@ -496,8 +496,8 @@ Public Class D3D11Context
 		'this guarantees a single source uv1 pixel == single output pixel 1:1 no issues
 		'because we scale the vertex buffers in the model to actual size
 
-		Dim oldmatrix = m_Matrix
-		oldmatrix.World = t.Matrix
+		Dim drawMatrix = m_Matrix
+		drawMatrix.World = t.Matrix
 
 		Dim targetaspect = m_TargetViewport.Width / m_TargetViewport.Height
 		' A positive props.AspectRatio overrides the viewport's own ratio.
@@ -508,37 +508,37 @@ Public Class D3D11Context
 		' Projection and view are rebuilt only when the aspect changes, then cached in m_Matrix.
 		If targetaspect <> m_MatrixAspectRatio Then
 
-			Dim vppro As Single = D3D11Helper.CreateProjectionDegrees(targetaspect)
-			Dim vpdist As Single = D3D11Helper.CreateProjectionDistance(vppro)
+			Dim degrees As Single = D3D11Helper.CreateProjectionDegrees(targetaspect)
+			Dim distance As Single = D3D11Helper.CreateProjectionDistance(degrees)
 
-			oldmatrix.Projection = D3D11Helper.CreateProjectionMatrix(targetaspect, vppro)
-			oldmatrix.View = D3D11Helper.CreateViewMatrix(vpdist)
+			drawMatrix.Projection = D3D11Helper.CreateProjectionMatrix(targetaspect, degrees)
+			drawMatrix.View = D3D11Helper.CreateViewMatrix(distance)
 
-			oldmatrix.Projection = Matrix.Transpose(oldmatrix.Projection)
-			oldmatrix.View = Matrix.Transpose(oldmatrix.View)
+			drawMatrix.Projection = Matrix.Transpose(drawMatrix.Projection)
+			drawMatrix.View = Matrix.Transpose(drawMatrix.View)
 
-			m_Matrix.Projection = oldmatrix.Projection
-			m_Matrix.View = oldmatrix.View
+			m_Matrix.Projection = drawMatrix.Projection
+			m_Matrix.View = drawMatrix.View
 			m_MatrixAspectRatio = targetaspect
 		End If
 		' Orthographic draws move the model in world space, with x scaled by the aspect.
 		' Perspective draws shift after projection instead, which needs the cached projection
 		' untransposed and transposed again.
 		If props.Perspective = GraphicsPerspective.Orthographic Then
-			oldmatrix.World = Matrix.Multiply(oldmatrix.World, Matrix.Translation(nx * targetaspect, ny, v3))
+			drawMatrix.World = Matrix.Multiply(drawMatrix.World, Matrix.Translation(nx * targetaspect, ny, nz))
 		Else
 
-			oldmatrix.World = Matrix.Multiply(oldmatrix.World, Matrix.Translation(0, 0, v3))
-			oldmatrix.Projection = Matrix.Transpose(oldmatrix.Projection)
-			oldmatrix.Projection = Matrix.Multiply(oldmatrix.Projection, Matrix.Translation(nx, ny, 0))
-			oldmatrix.Projection = Matrix.Transpose(oldmatrix.Projection)
+			drawMatrix.World = Matrix.Multiply(drawMatrix.World, Matrix.Translation(0, 0, nz))
+			drawMatrix.Projection = Matrix.Transpose(drawMatrix.Projection)
+			drawMatrix.Projection = Matrix.Multiply(drawMatrix.Projection, Matrix.Translation(nx, ny, 0))
+			drawMatrix.Projection = Matrix.Transpose(drawMatrix.Projection)
 		End If
 		' The world matrix is transposed only now, just before upload, as the shader expects.
-		oldmatrix.World = Matrix.Transpose(oldmatrix.World)
-		UploadMatrix(oldmatrix)
-		Dim sr = DirectCast(props.Buffer, D3D11VertexBuffer)
+		drawMatrix.World = Matrix.Transpose(drawMatrix.World)
+		UploadMatrix(drawMatrix)
+		Dim vertexBuffer = DirectCast(props.Buffer, D3D11VertexBuffer)
 
-		If sr.CullBack Then
+		If vertexBuffer.CullBack Then
 			m_Context.Rasterizer.State = m_CullBack
 		Else
 			m_Context.Rasterizer.State = m_CullNone
@@ -554,11 +554,11 @@ Public Class D3D11Context
 			m_Context.OutputMerger.DepthStencilState = m_DepthStencilDefault
 		End If
 
-		m_Context.InputAssembler.PrimitiveTopology = sr.Type
-		m_Context.InputAssembler.SetVertexBuffers(0, sr.Binding)
+		m_Context.InputAssembler.PrimitiveTopology = vertexBuffer.Type
+		m_Context.InputAssembler.SetVertexBuffers(0, vertexBuffer.Binding)
 		' Indices are always 32-bit.
-		m_Context.InputAssembler.SetIndexBuffer(sr.Index, Format.R32_UInt, 0)
-		m_Context.DrawIndexed(sr.Count, 0, 0)
+		m_Context.InputAssembler.SetIndexBuffer(vertexBuffer.Index, Format.R32_UInt, 0)
+		m_Context.DrawIndexed(vertexBuffer.Count, 0, 0)
 
 		If props.MaskMode = GraphicsMaskMode.Conceal Then
 			EndDrawMask()
@@ -724,9 +724,9 @@ Public Class D3D11Context
 		Dim r = m_RenderTarget
 		m_Context.ClearDepthStencilView(r.DepthView, DepthStencilClearFlags.Stencil, 0, 0)
 
-		Dim nots As RenderTargetView = Nothing
+		Dim noRenderView As RenderTargetView = Nothing
 
-		m_Context.OutputMerger.SetTargets(r.DepthView, nots)
+		m_Context.OutputMerger.SetTargets(r.DepthView, noRenderView)
 
 	End Sub
 
